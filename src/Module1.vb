@@ -4,7 +4,7 @@ Imports Microsoft.Win32
 Module Module1
     Dim _holddisplay As Boolean = False
     ''' <summary>
-    ''' No path assigns a return value, so the exit code is always 0, even after an error.
+    ''' The exit code is 1 after an error, else 0.
     ''' </summary>
     Function Main(ByVal CmdArgs() As String) As Integer
         Dim syntax As String = "Syntax: DPGEN.EXE inputfile.ppt outputfile.ppt [/CONTINUEAFTERERROR] [/RETRY n]"
@@ -111,6 +111,7 @@ Module Module1
             Next
             WriteToConsole("Presentation " & OutputFile & " successfully generated!", False)
         Catch ex As Exception
+            Main = 1
             RemoveSDKRegistry()
 
             ' An error holds the console for a key press unless /CONTINUEAFTERERROR is given.
