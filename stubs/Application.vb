@@ -4,9 +4,8 @@
 <ProgId("DP11ENT.Application")>
 Public Class Application
     Public Function CreateOfflinePresentation(ByVal inputFile As String, ByVal outputDir As String) As String
-        Dim bytes() As Byte = File.ReadAllBytes(inputFile)
         Dim offline As String = Path.Combine(outputDir, Path.GetRandomFileName())
-        File.WriteAllBytes(offline, bytes)
+        File.Copy(inputFile, offline)
         Return offline
     End Function
 End Class
