@@ -67,17 +67,22 @@ Module Module1
                     If File.Exists(OutputFile) Then File.Delete(OutputFile)
 
                     WriteToConsole("Calling DP11ENT", False)
-                    Try
-                        DP = CreateObject("DP11ENT.Application")
-                        WriteToConsole("DP instance created " & attempt, False)
-                    Catch ex As Exception
-                        WriteToConsole("error on creating instance " & ex.Message, False)
-                        If attempt = 10 Then
-                            Throw New System.Exception(ex.Message)
-                        End If
-                        WriteToConsole("Sleeping for 1 sec", False)
-                        System.Threading.Thread.Sleep(1000)
-                    End Try
+                    attempt = 0
+                    Do
+                        Try
+                            DP = CreateObject("DP11ENT.Application")
+                            WriteToConsole("DP instance created " & attempt, False)
+                            Exit Do
+                        Catch ex As Exception
+                            attempt += 1
+                            WriteToConsole("error on creating instance " & ex.Message, False)
+                            If attempt = 10 Then
+                                Throw New System.Exception(ex.Message)
+                            End If
+                            WriteToConsole("Sleeping for 1 sec", False)
+                            System.Threading.Thread.Sleep(1000)
+                        End Try
+                    Loop
                     SetSDKRegistry()
                     Dim Tmp As String = DP.CreateOfflinePresentation(InputFile, OutputDir)
                     File.Move(Tmp, OutputFile)
