@@ -37,7 +37,7 @@ Module Module1
                 ' For example "/RETRY 3" gives the key RETRY with the value 3. A repeated option
                 ' makes Hashtable.Add throw.
                 For k = LBound(CmdArgs) + 2 To UBound(CmdArgs)
-                    s = s + " " + CmdArgs(k).ToString.ToUpper
+                    s = s + " " + CmdArgs(k).ToUpper
                 Next
                 Splits = s.Split("/"c)
                 For k = LBound(Splits) To UBound(Splits)
